@@ -13,7 +13,7 @@ Public Class frmMain
 
         ' form.dat holds one line of ten tab-separated fields: location, size, background, then
         ' the settings button's location, size and image.
-        Dim arrSettings As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\form.dat"), vbTab)
+        Dim arrSettings As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\form.dat").TrimEnd(ControlChars.Cr, ControlChars.Lf), vbTab)
 
         With Me
             ' Size is set before centring because CenterForm uses the current Width and Height.
@@ -43,14 +43,14 @@ Public Class frmMain
 
         With Me
             ' On a 1920-pixel-wide screen, a 300-pixel form gets x = 960 - 150 = 810.
-            .Location = New Point((rectScreenBounds.Width / 2) - (.Width / 2), (rectScreenBounds.Height / 2) - (.Height / 2))
+            .Location = New Point(rectScreenBounds.X + (rectScreenBounds.Width / 2) - (.Width / 2), rectScreenBounds.Y + (rectScreenBounds.Height / 2) - (.Height / 2))
         End With
 
     End Sub
 
     Private Sub LoadGames()
 
-        Dim arrGames As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\games.dat"), vbCrLf)
+        Dim arrGames As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\games.dat").TrimEnd(ControlChars.Cr, ControlChars.Lf), vbCrLf)
 
         For Each strGame As String In arrGames
             Call LoadGameSettings(strGame)
@@ -60,8 +60,8 @@ Public Class frmMain
 
     Private Sub LoadGameSettings(strGame As String)
 
-        ' Each line needs all 13 tab-separated fields. A blank line, including one after the final
-        ' CRLF, has too few and throws.
+        ' Each line needs all 13 tab-separated fields. A blank line between games has too few and
+        ' throws.
         Dim arrGameSettings As String() = Split(strGame, vbTab)
         Dim objGameSettings As clsGameSettings
 

@@ -41,7 +41,8 @@ Public Class frmMainTests
 
     <Fact>
     Public Sub Window_StandsWhereFormDatSays_OrCentredWhenXIsEmpty()
-        Dim frm As frmMain = ShowForm(FormDat, Game("A", False, False))
+        ' form.dat may end with a line break, as text files do.
+        Dim frm As frmMain = ShowForm(FormDat & vbCrLf, Game("A", False, False))
         Assert.Equal(New Rectangle(30, 40, 300, 200), frm.Bounds)
         Assert.Equal(New Rectangle(5, 6, 70, 20), frm.Controls("SettingsButton").Bounds)
 
@@ -52,7 +53,8 @@ Public Class frmMainTests
 
     <Fact>
     Public Sub Buttons_OnePerGameAtItsPlace()
-        Dim frm As frmMain = ShowForm(FormDat, Game("A", False, False), Game("B", False, False, 142))
+        ' games.dat may end with a line break, as text files do.
+        Dim frm As frmMain = ShowForm(FormDat, Game("A", False, False), Game("B", False, False, 142) & vbCrLf)
         Assert.Equal(New Rectangle(12, 12, 120, 60), frm.Controls("btnLaunchA").Bounds)
         Assert.Equal(New Rectangle(142, 12, 120, 60), frm.Controls("btnLaunchB").Bounds)
     End Sub
