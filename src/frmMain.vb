@@ -13,7 +13,7 @@ Public Class frmMain
 
         ' form.dat holds one line of ten tab-separated fields: location, size, background, then
         ' the settings button's location, size and image.
-        Dim arrSettings As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\form.dat").TrimEnd(ControlChars.Cr, ControlChars.Lf), vbTab)
+        Dim arrSettings As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\form.dat"), vbTab)
 
         With Me
             ' Size is set before centring because CenterForm uses the current Width and Height.
@@ -50,7 +50,7 @@ Public Class frmMain
 
     Private Sub LoadGames()
 
-        Dim arrGames As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\games.dat").TrimEnd(ControlChars.Cr, ControlChars.Lf), vbCrLf)
+        Dim arrGames As String() = Split(ReadEntireFile(Application.StartupPath & "\settings\games.dat"), vbCrLf)
 
         For Each strGame As String In arrGames
             Call LoadGameSettings(strGame)
@@ -103,7 +103,8 @@ Public Class frmMain
         Dim srStream As New System.IO.StreamReader(strPath)
         Dim strReturn As String
 
-        strReturn = srStream.ReadToEnd()
+        ' A line break at the end of the file, as text files ordinarily have, is not part of its data.
+        strReturn = srStream.ReadToEnd().TrimEnd(ControlChars.Cr, ControlChars.Lf)
         srStream.Close()
 
         Return strReturn
